@@ -300,6 +300,7 @@ Public Class formSP30
 
     Private Sub btnSpecifyFindPort_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSpecifyFindPort.Click
         fFindDevice = False
+        _RS232.Close()
         _RS232.PortName = cbbCOM.Text
         If _RS232.IsOpen = 0 Then
             _RS232.Open()
@@ -337,6 +338,7 @@ Public Class formSP30
 
     Private Sub btnAutoFindPort_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAutoFindPort.Click
         fFindDevice = False
+        _RS232.Close()
         Dim ni As Integer
         For ni = 0 To cbbCOM.Items.Count - 1 Step 1
             cbbCOM.Text = cbbCOM.Items(ni)
