@@ -95,6 +95,7 @@ Public Class formSP30
         Dim newPort As String
         For Each newPort In System.IO.Ports.SerialPort.GetPortNames()
             n = n + 1
+            ReDim Preserve portnum(n)
             portnum(n) = newPort
         Next
         If n <> -1 Then
@@ -302,9 +303,12 @@ Public Class formSP30
         fFindDevice = False
         _RS232.Close()
         _RS232.PortName = cbbCOM.Text
-        If _RS232.IsOpen = 0 Then
-            _RS232.Open()
-        End If
+        Try
+            If _RS232.IsOpen = 0 Then
+                _RS232.Open()
+            End If
+        Catch ex As Exception
+        End Try
         If ReadParameter() And (Chr(ReadBuffer(3)) = "T") Then
             Dim s4 As String
             Dim it As Integer
@@ -343,9 +347,12 @@ Public Class formSP30
         For ni = 0 To cbbCOM.Items.Count - 1 Step 1
             cbbCOM.Text = cbbCOM.Items(ni)
             _RS232.PortName = cbbCOM.Text
-            If _RS232.IsOpen = 0 Then
-                _RS232.Open()
-            End If
+            Try
+                If _RS232.IsOpen = 0 Then
+                    _RS232.Open()
+                End If
+            Catch ex As Exception
+            End Try
             If ReadParameter() And (Chr(ReadBuffer(3)) = "T") Then
                 Dim s4 As String
                 Dim it As Integer
@@ -436,8 +443,8 @@ Public Class formSP30
     Public Function ReadVersionWeb(ByVal strAddress As String) As Boolean
         Dim bb1(30) As Byte
         ReadVersionWeb = False
+        Dim s1 As Stream = Nothing
         Try
-            Dim s1 As Stream
             If bWeb Then
                 s1 = myWebClient.OpenRead(strAddress)
             Else
@@ -470,6 +477,7 @@ Public Class formSP30
 
             ReadVersionWeb = True
         Catch ex As Exception
+            If s1 IsNot Nothing Then s1.Close()
             myWebClient.Dispose()
             Dim str As String
             str = "無法連接伺服器,"
@@ -489,9 +497,9 @@ Public Class formSP30
         Dim pac As Integer
         DoUpdate = False
 
+        Dim s1 As Stream = Nothing
         Try
             Dim b2 As Byte
-            Dim s1 As Stream
             Dim s2 As BinaryReader
             If bWeb Then  '下載更新檔
                 s1 = myWebClient.OpenRead(strAddress)
@@ -522,6 +530,7 @@ Public Class formSP30
             s1.Close()
 
         Catch ex As Exception
+            If s1 IsNot Nothing Then s1.Close()
             MessageBox.Show(Me, "請檢查接線後重試!", "<6>下載更新資料失敗",
                      MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Function
@@ -661,6 +670,9 @@ Public Class formSP30
             Label1.Text = "=== 完成更新 ! ==="
 
             DoUpdate = True
+        Catch ex As IOException
+            MessageBox.Show(Me, "請檢查接線後重試!", "<6F>RS232傳輸錯誤",
+                   MessageBoxButtons.OK, MessageBoxIcon.Error)
         Catch ex As Exception
         End Try
     End Function

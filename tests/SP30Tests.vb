@@ -63,6 +63,7 @@ Public Class SP30Tests
             Run("kill", p.Id.ToString)
             p.WaitForExit()
         Next
+        File.Delete("/dev/ttyUSB12")
     End Sub
 
     <Fact>
@@ -105,10 +106,14 @@ Public Class SP30Tests
     End Sub
 
     <Fact>
-    Public Sub AutoSearch_GoesOnPastADeviceThatIsNotUpdatable_AfterASearch()
+    Public Sub Searches_GoOnPastAPortThatCannotBeOpenedAndADeviceThatIsNotUpdatable()
         StartDevice("/dev/ttyUSB11", "GPSTSP30")
+        Run("ln", "-s /dev/ttyUSB-gone /dev/ttyUSB12") ' a port that is listed but cannot be opened
         Using form As formSP30 = OpenForm("GPSXSP30")
-            Assert.Equal("/dev/ttyUSB10", form.cbbCOM.Items(0))
+            Assert.Equal({"/dev/ttyUSB10", "/dev/ttyUSB12"}, form.cbbCOM.Items.Cast(Of String).Take(2))
+            form.cbbCOM.Text = "/dev/ttyUSB12"
+            form.btnSpecifyFindPort.PerformClick()
+            Assert.Equal("偵測了 /dev/ttyUSB12 ,未發現可更新裝置.", form.Label1.Text)
             form.cbbCOM.Text = "/dev/ttyUSB11"
             form.btnSpecifyFindPort.PerformClick()
             form.btnAutoFindPort.PerformClick()
