@@ -38,14 +38,11 @@ Public Class formSP30
     Private Quiz_TBL() As Byte = New Byte(255) {}
 
     Public Function ByteToString(ByVal b1 As Byte) As String
-        Dim s2 As Integer
-
         ByteToString = ""
 
-        s2 = b1
-        Dim Hi As Integer = Fix(s2 / 16)
+        Dim Hi As Integer = Fix(b1 / 16)
         ByteToString += NibbleToString(Hi)
-        Dim Lo As Integer = s2 - Hi * 16
+        Dim Lo As Integer = b1 - Hi * 16
         ByteToString += NibbleToString(Lo)
 
     End Function
@@ -125,7 +122,6 @@ Public Class formSP30
             _RS232.Write(bb, 0, 1)
             bb(0) = &H50
             _RS232.Write(bb, 0, 1)
-            Dim count As Integer
             Dim s4 As String
             Dim t1 As Single = Timer
             Dim t2 As Single
@@ -163,7 +159,7 @@ Public Class formSP30
                 End If
                 Application.DoEvents()
             Loop While _RS232.BytesToRead <> 10
-            count = _RS232.Read(ReadBuffer, 0, 10)
+            _RS232.Read(ReadBuffer, 0, 10)
             s4 = ""
             Dim it As Integer
             For it = 0 To 7 Step 1
@@ -215,7 +211,6 @@ Public Class formSP30
                 i2 = i2 + 1
             End While
 
-            Dim count2 As Integer
             Dim s2 As Single = Timer
             Dim s3 As Single
             Do
@@ -229,7 +224,7 @@ Public Class formSP30
                 Application.DoEvents()
             Loop While _RS232.BytesToRead <> 32
 
-            count2 = _RS232.Read(ReadBuffer, 0, 32)
+            _RS232.Read(ReadBuffer, 0, 32)
 
             Return True
         Catch ex As Exception
@@ -441,7 +436,6 @@ Public Class formSP30
     End Function
 
     Public Function ReadVersionWeb(ByVal strAddress As String) As Boolean
-        Dim bb1(30) As Byte
         ReadVersionWeb = False
         Dim s1 As Stream = Nothing
         Try
@@ -464,11 +458,11 @@ Public Class formSP30
             End If
 
             Dim j1 As Integer
-            j1 = (s2.ReadByte())
+            j1 = s2.ReadByte()
             FlashVersionWeb = 256 * j1
             strFlashVersionWeb = "[ " + ByteToString(j1)
 
-            j1 = (s2.ReadByte())
+            j1 = s2.ReadByte()
             FlashVersionWeb = FlashVersionWeb + j1
             strFlashVersionWeb = strFlashVersionWeb + ByteToString(j1) + " ]"
 
@@ -499,7 +493,6 @@ Public Class formSP30
 
         Dim s1 As Stream = Nothing
         Try
-            Dim b2 As Byte
             Dim s2 As BinaryReader
             If bWeb Then  '下載更新檔
                 s1 = myWebClient.OpenRead(strAddress)
@@ -512,8 +505,7 @@ Public Class formSP30
             i18 = 0
 
             Do
-                b2 = s2.ReadByte()
-                ArrayBuff(i18) = b2
+                ArrayBuff(i18) = s2.ReadByte()
                 i18 = i18 + 1
             Loop Until i18 > 11
             pac = ArrayBuff(11) + 2
@@ -522,8 +514,7 @@ Public Class formSP30
 
             ReDim DataBuffer(PacNo)
             For i18 = 0 To PacNo - 1 Step 1
-                b2 = s2.ReadByte()
-                DataBuffer(i18) = b2
+                DataBuffer(i18) = s2.ReadByte()
             Next
 
             s2.Close()
@@ -555,9 +546,8 @@ Public Class formSP30
                 End If
                 Application.DoEvents()
             Loop While _RS232.BytesToRead <> 6
-            Dim count As Integer
             Dim bb3(5) As Byte  ' 回傳的ICODE
-            count = _RS232.Read(bb3, 0, 6)
+            _RS232.Read(bb3, 0, 6)
             Dim s4 As String
             s4 = ""
             Dim i As Integer
