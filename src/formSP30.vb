@@ -113,7 +113,7 @@ Public Class formSP30
         Try
             If (Not fFindDevice) Then
                 _RS232.PortName = sPortName
-                If _RS232.IsOpen = 0 Then
+                If Not _RS232.IsOpen Then
                     _RS232.Open()
                 End If
             End If
@@ -299,7 +299,7 @@ Public Class formSP30
         _RS232.Close()
         _RS232.PortName = cbbCOM.Text
         Try
-            If _RS232.IsOpen = 0 Then
+            If Not _RS232.IsOpen Then
                 _RS232.Open()
             End If
         Catch ex As Exception
@@ -343,7 +343,7 @@ Public Class formSP30
             cbbCOM.Text = cbbCOM.Items(ni)
             _RS232.PortName = cbbCOM.Text
             Try
-                If _RS232.IsOpen = 0 Then
+                If Not _RS232.IsOpen Then
                     _RS232.Open()
                 End If
             Catch ex As Exception
@@ -387,7 +387,7 @@ Public Class formSP30
         TryOnePort = False
         _RS232.PortName = sPortName
 
-        If _RS232.IsOpen = 0 Then
+        If Not _RS232.IsOpen Then
             _RS232.Open()
         End If
         If ReadParameter() And (Chr(ReadBuffer(3)) = "T") Then
