@@ -487,7 +487,7 @@ Public Class formSP30
         Dim bb(0) As Byte
         Dim bb1 As Byte  '用來讀取Response
         Dim DataBuffer() As Byte
-        Dim ArrayBuff(11) As Byte
+        Dim HeaderBuffer(11) As Byte
         Dim pac As Integer
         DoUpdate = False
 
@@ -501,20 +501,20 @@ Public Class formSP30
                 s1 = New System.IO.FileStream(strAddress, FileMode.Open, FileAccess.Read)
                 s2 = New BinaryReader(s1)
             End If
-            Dim i18 As Long
-            i18 = 0
+            Dim index As Long
+            index = 0
 
             Do
-                ArrayBuff(i18) = s2.ReadByte()
-                i18 = i18 + 1
-            Loop Until i18 > 11
-            pac = ArrayBuff(11) + 2
-            Dim PacNo As Long
-            PacNo = 256 * (pac + 1)
+                HeaderBuffer(index) = s2.ReadByte()
+                index = index + 1
+            Loop Until index > 11
+            pac = HeaderBuffer(11) + 2
+            Dim DataLength As Long
+            DataLength = 256 * (pac + 1)
 
-            ReDim DataBuffer(PacNo)
-            For i18 = 0 To PacNo - 1 Step 1
-                DataBuffer(i18) = s2.ReadByte()
+            ReDim DataBuffer(DataLength)
+            For index = 0 To DataLength - 1 Step 1
+                DataBuffer(index) = s2.ReadByte()
             Next
 
             s2.Close()
@@ -573,7 +573,7 @@ Public Class formSP30
             bb(0) = &H47   ' 送出 G
             _RS232.Write(bb, 0, 1)
 
-            _RS232.Write(ArrayBuff, 0, 12) 'content of conmnad G ( Lyric)
+            _RS232.Write(HeaderBuffer, 0, 12) 'content of command G ( Lyric)
 
             ProgressBar1.Visible = True
             ProgressBar1.Minimum = 0
@@ -581,8 +581,8 @@ Public Class formSP30
             ProgressBar1.Value = 0
 
             'trans date
-            Dim j19 As Long
-            j19 = 0
+            Dim address As Long
+            address = 0
             Dim j1 As Integer
             For j1 = 0 To pac Step 1
                 t1 = Timer
@@ -611,14 +611,14 @@ Public Class formSP30
                     Dim bcc As Integer
                     bcc = 0 ' 檢查碼 CheckSum
                     For i = 0 To 255 Step 1 ' 送出 256 個 Byte
-                        bb(0) = DataBuffer(j19) ' 資料從第一個開始送
+                        bb(0) = DataBuffer(address) ' 資料從第一個開始送
                         _RS232.Write(bb, 0, 1)    ' 一個一個 Byte 送出
 
-                        bcc = bcc + DataBuffer(j19) ' 檢查碼 
+                        bcc = bcc + DataBuffer(address) ' 檢查碼 
                         If bcc >= 256 Then
                             bcc = bcc - 256
                         End If
-                        j19 = j19 + 1
+                        address = address + 1
                     Next
 
                     t1 = Timer
@@ -648,7 +648,7 @@ Public Class formSP30
 
                     bb(0) = &H4E ' Nack Code &H4EH傳輸有錯誤,要請再傳一次
                     _RS232.Write(bb, 0, 1)
-                    j19 = j19 - 256 ' 所以重新從上一次的 Address開始
+                    address = address - 256 ' 所以重新從上一次的 Address開始
                 Next
 
                 bb(0) = &HB2  ' 正確... 結束本 Byte 傳輸
